@@ -148,6 +148,12 @@ Public Class PooledMailThread
         Return Me.busy
     End Function
 
+    Public ReadOnly Property available() As Boolean
+        Get
+            Return Not Me.busy
+        End Get
+    End Property
+
     ''' <summary>
     ''' The loop ends at its next pass. A running check skips the move once alive is False.
     ''' </summary>
