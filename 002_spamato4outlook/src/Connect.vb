@@ -687,7 +687,7 @@ Partial Public Class Connect
             Directory.Delete(path)
         End If
 
-        path = path.Substring(0, path.LastIndexOf("\") - 1)
+        path = path.Substring(0, path.LastIndexOf(IO.Path.DirectorySeparatorChar) - 1)
         path &= ".spamato"
         If includeFileName Then
             path &= "\" & "outlook.addon.config"
@@ -698,8 +698,8 @@ Partial Public Class Connect
     Public Shared Function GetProgrammPath() As String
 
         Dim re As String = System.Reflection.Assembly.GetExecutingAssembly().Location
-        ' Left cuts at the last backslash. "C:\x\a.dll" becomes "C:\x".
-        re = Left(re, re.LastIndexOf("\"))
+        ' Left cuts at the last folder separator. "C:\x\a.dll" becomes "C:\x".
+        re = Left(re, re.LastIndexOf(IO.Path.DirectorySeparatorChar))
         Return re
     End Function
 #End Region
