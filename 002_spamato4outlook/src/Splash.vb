@@ -20,32 +20,38 @@ Public Class Splash
         Controls.Add(title)
     End Sub
 
-    ''' <summary>Shows nothing when the window was disposed before its thread got here.</summary>
+    ''' <summary>Shows nothing when the window was disposed before its thread got here, and
+    ''' disposes the window once its dialog ends.</summary>
     Public Shadows Function ShowDialog() As DialogResult
         SyncLock gate
             If IsDisposed Then Return DialogResult.None
             CreateHandle()
         End SyncLock
-        Return MyBase.ShowDialog()
+        Dim result As DialogResult = MyBase.ShowDialog()
+        Dispose()
+        Return result
     End Function
 
+    ''' <summary>From another thread, this is passed on to the window's thread without waiting.</summary>
     Protected Overrides Sub SetVisibleCore(ByVal value As Boolean)
-        If InvokeRequired Then
-            Invoke(New Action(Of Boolean)(AddressOf SetVisibleCore), value)
-        Else
-            SyncLock gate
+        SyncLock gate
+            If IsDisposed Then Return
+            If InvokeRequired Then
+                BeginInvoke(New Action(Of Boolean)(AddressOf SetVisibleCore), value)
+            Else
                 MyBase.SetVisibleCore(value)
-            End SyncLock
-        End If
+            End If
+        End SyncLock
     End Sub
 
+    ''' <summary>From another thread, this closes the dialog, and the window's thread disposes it.</summary>
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-        If disposing AndAlso InvokeRequired Then
-            Invoke(New Action(Of Boolean)(AddressOf Dispose), disposing)
-        Else
-            SyncLock gate
+        SyncLock gate
+            If disposing AndAlso InvokeRequired Then
+                BeginInvoke(New Action(AddressOf Close))
+            Else
                 MyBase.Dispose(disposing)
-            End SyncLock
-        End If
+            End If
+        End SyncLock
     End Sub
 End Class

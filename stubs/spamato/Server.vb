@@ -16,6 +16,7 @@ Imports System.Xml
 
 Module Server
     Private Const PROTOCOL_PORT As Integer = 7998
+    Private protocol As TcpListener
     Private configFolder As String
     Private maxSpamSize As Integer = 100
     Private consolePort As Integer
@@ -44,9 +45,13 @@ Module Server
         Dim consoleThread As New Thread(Sub() Serve(console, AddressOf AnswerPage))
         consoleThread.IsBackground = True
         consoleThread.Start()
-        Dim protocol As New TcpListener(IPAddress.Loopback, PROTOCOL_PORT)
+        protocol = New TcpListener(IPAddress.Loopback, PROTOCOL_PORT)
         protocol.Start()
-        Serve(protocol, AddressOf AnswerMessage)
+        Try
+            Serve(protocol, AddressOf AnswerMessage)
+        Catch e As SocketException
+            ' the listener was stopped by a shutdown message
+        End Try
     End Sub
 
     Private Sub Serve(ByVal listener As TcpListener, ByVal answer As Action(Of TcpClient))
@@ -128,7 +133,7 @@ Module Server
                 Return
             Case "shutdown"
                 Write(stream, replyType, reply)
-                Environment.Exit(0)
+                protocol.Stop()
             Case Else
                 replyType = "illegalmessageanswer"
         End Select
