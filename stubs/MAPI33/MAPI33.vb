@@ -9,13 +9,7 @@ Namespace MAPI33
 
     Public Class MAPI
         Public Enum TYPE
-            Store = 1
-            AddrBook = 2
-            Folder = 3
-            ABCont = 4
-            Message = 5
             IndividualRecipient = 6
-            DistributionList = 8
         End Enum
 
         Public Shared Sub Initialize(ByVal init As Object)

@@ -5,11 +5,8 @@ Imports System.Collections.Generic
 Namespace Microsoft.Office.Core
 
     Public Enum MsoBarPosition
-        msoBarLeft = 0
         msoBarTop = 1
-        msoBarRight = 2
         msoBarBottom = 3
-        msoBarFloating = 4
     End Enum
 
     Public Enum MsoControlType
@@ -18,8 +15,6 @@ Namespace Microsoft.Office.Core
     End Enum
 
     Public Enum MsoButtonStyle
-        msoButtonIcon = 1
-        msoButtonCaption = 2
         msoButtonIconAndCaption = 3
     End Enum
 

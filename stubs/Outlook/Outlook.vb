@@ -21,7 +21,6 @@ Namespace Microsoft.Office.Interop.Outlook
     End Enum
 
     Public Enum OlObjectClass
-        olFolder = 2
         olMail = 43
     End Enum
 
@@ -32,7 +31,6 @@ Namespace Microsoft.Office.Interop.Outlook
     End Enum
 
     Public Enum OlUserPropertyType
-        olText = 1
         olDateTime = 5
     End Enum
 
