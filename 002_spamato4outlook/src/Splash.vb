@@ -36,22 +36,31 @@ Public Class Splash
     Protected Overrides Sub SetVisibleCore(ByVal value As Boolean)
         SyncLock gate
             If IsDisposed Then Return
-            If InvokeRequired Then
-                BeginInvoke(New Action(Of Boolean)(AddressOf SetVisibleCore), value)
-            Else
+            If Not InvokeRequired Then
                 MyBase.SetVisibleCore(value)
+            Else
+                PassOn(New Action(Of Boolean)(AddressOf SetVisibleCore), value)
             End If
         End SyncLock
     End Sub
 
-    ''' <summary>From another thread, this closes the dialog, and the window's thread disposes it.</summary>
+    ''' <summary>From another thread, this closes the dialog, and the window's thread disposes it;
+    ''' a window without a dialog running is disposed at once.</summary>
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         SyncLock gate
-            If disposing AndAlso InvokeRequired Then
-                BeginInvoke(New Action(AddressOf Close))
-            Else
-                MyBase.Dispose(disposing)
-            End If
+            If disposing AndAlso InvokeRequired AndAlso PassOn(New Action(AddressOf Close)) Then Return
+            MyBase.Dispose(disposing)
         End SyncLock
     End Sub
+
+    ''' <summary>Posts the call to the window's thread; False when its window is already gone.</summary>
+    Private Function PassOn(ByVal method As [Delegate], ByVal ParamArray args() As Object) As Boolean
+        If Not IsHandleCreated Then Return False
+        Try
+            BeginInvoke(method, args)
+            Return True
+        Catch e As InvalidOperationException
+            Return False
+        End Try
+    End Function
 End Class
