@@ -81,6 +81,11 @@ Public Class AddIn
         Return New XMLMessage(Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.GetStats)).sendToServer().getShortStats()
     End Function
 
+    ''' <summary>The port of the server's web console, as the server gives it.</summary>
+    Public Shared Function ConsolePort() As String
+        Return New XMLMessage(Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.ConfigPortRequest)).sendToServer().getConfigPort()
+    End Function
+
     Public Shared Function ServerIsUp() As Boolean
         Try
             Using client As New TcpClient

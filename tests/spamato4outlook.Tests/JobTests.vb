@@ -23,7 +23,7 @@ Public Class JobTests
             Assert.True(a.Toolbar.Visible)
             AddIn.WaitFor(Function() Connect.maxSpamSize = 200 * 1024)
             AddIn.WaitFor(Function() a.Button("Statistics").Caption = "0/0/0")
-            Dim port As String = New XMLMessage(Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.ConfigPortRequest)).sendToServer().getConfigPort()
+            Dim port As String = AddIn.ConsolePort()
             AddIn.WaitFor(Function() New WebClient().DownloadString("http://localhost:" & port & "/").Contains("User: you@example.org"))
         End Using
     End Sub
@@ -104,7 +104,7 @@ Public Class JobTests
             AddIn.WaitFor(Function() AddIn.Stats() = "1/0/0")
             a.Button("Statistics").Execute()
             AddIn.WaitFor(Function() a.Button("Statistics").Caption = "1/0/0")
-            Dim port As String = New XMLMessage(Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.ConfigPortRequest)).sendToServer().getConfigPort()
+            Dim port As String = AddIn.ConsolePort()
             AddIn.WaitForForm(Function(f) TypeOf f Is SettingsBrowser AndAlso f.Text.EndsWith("http://localhost:" & port & "/"))
         End Using
     End Sub
@@ -122,7 +122,7 @@ Public Class JobTests
             a.Start()
             a.Plugin.pluginConfig.SetValue(Configuration.KEY_BROWSER, "internal")
             a.Button("Spamato").Execute()
-            Dim port As String = New XMLMessage(Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.ConfigPortRequest)).sendToServer().getConfigPort()
+            Dim port As String = AddIn.ConsolePort()
             If taken IsNot Nothing Then Assert.NotEqual("8574", port)
             AddIn.WaitForForm(Function(f) TypeOf f Is SettingsBrowser AndAlso f.Text.EndsWith("http://localhost:" & port & "/"))
         End Using
