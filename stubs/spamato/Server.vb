@@ -50,7 +50,9 @@ Module Server
         Try
             Serve(protocol, AddressOf AnswerMessage)
         Catch e As SocketException
-            ' the listener was stopped by a shutdown message
+            ' the listener was stopped by a shutdown message, inside AcceptTcpClient
+        Catch e As InvalidOperationException
+            ' or before its next call
         End Try
     End Sub
 
