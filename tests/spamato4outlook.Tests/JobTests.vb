@@ -175,4 +175,15 @@ Public Class JobTests
             Assert.Equal(42, a.Toolbar.Left)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub LoggedLinesAreWrittenToTheServersLog()
+        AddIn.Reset()
+        Using a As New AddIn
+            a.Start()
+            Connect.logAtSpamato("[JobTests] a logged line")
+            Dim log As String = Path.Combine(AddIn.ConfigFolder, "spamato.log")
+            AddIn.WaitFor(Function() File.Exists(log) AndAlso File.ReadAllText(log).Contains("[JobTests] a logged line"))
+        End Using
+    End Sub
 End Class
