@@ -722,9 +722,9 @@ Partial Public Class Connect
             Return
         End If
 
-        ' The add-in shuts down only when the last explorer closes. Otherwise it rebinds to
-        ' the active one.
-        If applicationObject.Explorers.Count < 1 Then
+        ' The add-in shuts down only when the last explorer closes; Explorers still counts the
+        ' closing one during its Close. Otherwise it rebinds to the active one.
+        If applicationObject.Explorers.Count <= 1 Then
             shutDown()
         Else
             explorer = applicationObject.ActiveExplorer

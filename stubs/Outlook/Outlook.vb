@@ -91,10 +91,10 @@ Namespace Microsoft.Office.Interop.Outlook
             Me.owner = owner
         End Sub
 
-        ''' <summary>The user closes the window: it leaves Explorers, then Close is raised.</summary>
+        ''' <summary>The user closes the window: Close is raised while Explorers still counts it, then it leaves.</summary>
         Public Sub CloseWindow()
-            owner.Remove(Me)
             RaiseEvent Close()
+            owner.Remove(Me)
         End Sub
 
         Public Sub ClearSelection()
