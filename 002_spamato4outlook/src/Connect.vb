@@ -109,12 +109,12 @@ Partial Public Class Connect
                 ' StatisticUpdater needs btnStatistics, which SetupToolBar creates.
                 statUpdater = New StatisticUpdater(btnStatistics)
 
-                ' The connector wakes statUpdater when it connects, so statUpdater has to
-                ' exist before this starts.
+                ' The connector wakes mailChecker and statUpdater when it connects, so both have
+                ' to exist before this starts.
+                mailChecker = New MailChecker
                 localServerConnector.IsBackground = True
                 localServerConnector.Start()
                 reChecker = New ReChecker(Me)
-                mailChecker = New MailChecker
                 MyCommandBar.Visible = True
                 hideSplashDialog()
 

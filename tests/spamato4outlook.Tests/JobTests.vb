@@ -13,6 +13,9 @@ Public Class JobTests
     <Fact>
     Public Sub StartShowsTheToolbarAndTalksToTheServer()
         AddIn.Reset(maxSpamSizeKB:=200)
+        ' A server still up from before answers at once, before the add-in's own is up.
+        Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "spamato.exe"), """" & AddIn.ConfigFolder & """")
+        AddIn.WaitFor(AddressOf AddIn.ServerIsUp)
         Using a As New AddIn
             a.Start()
             Dim tags As New List(Of String)
