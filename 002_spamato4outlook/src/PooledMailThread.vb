@@ -118,8 +118,7 @@ Public Class PooledMailThread
 
     Private Sub moveMessage()
         If alive Then
-            ' The shared lock keeps pooled threads from moving mail at the same time, so the last
-            ' item read below belongs to this move.
+            ' The shared lock keeps pooled threads from moving mail at the same time.
             SyncLock PooledMailThread.moveLock
                 Try
                     Dim outlookMail As Outlook.MailItem = SimpleMailReference.getOriginalMail(mail)
@@ -127,10 +126,9 @@ Public Class PooledMailThread
                         Exit Sub
                     End If
                     outlookMail.UnRead = False
-                    outlookMail.Move(Connect.SpamatoFolder)
-                    ' The moved message is taken to be the last item in the spam folder. It was
-                    ' marked read before the move and is marked unread again here.
-                    Dim newMail As Outlook.MailItem = Connect.SpamatoFolder.Items.Item(Connect.SpamatoFolder.Items.Count)
+                    ' Move returns the moved message. It was marked read before the move and is
+                    ' marked unread again here.
+                    Dim newMail As Outlook.MailItem = outlookMail.Move(Connect.SpamatoFolder)
                     newMail.UnRead = True
                 Catch ex As Exception
                     Connect.logAtSpamato("[PooledMailThread:moveMessage] " + ex.Message)

@@ -37,11 +37,18 @@ Public Class JobTests
         Using a As New AddIn
             a.Start()
             AddIn.ReportElsewhere("Cheap pills", "Buy cheap pills now!")
+            ' A rule files a read mail into the spamato folder right behind the spam.
+            Dim filed As Outlook.MailItem = Nothing
+            AddHandler Connect.SpamatoFolder.Items.ItemAdd, Sub(item)
+                                                                If item.Subject <> "Cheap pills" Then Return
+                                                                filed = a.Deliver("Minutes", "Filed by a rule", "spamato")
+                                                                filed.UnRead = False
+                                                            End Sub
             Dim spam As Outlook.MailItem = a.Deliver("Cheap pills", "Buy cheap pills now!")
             Dim good As Outlook.MailItem = a.Deliver("Lunch", "Shall we meet at noon?")
             AddIn.WaitFor(Function() AddIn.Stats() = "2/1/1")
-            AddIn.WaitFor(Function() spam.Parent.Name = "spamato")
-            Assert.True(spam.UnRead)
+            AddIn.WaitFor(Function() spam.Parent.Name = "spamato" And spam.UnRead)
+            Assert.False(filed.UnRead)
             Assert.Equal("Inbox", good.Parent.Name)
         End Using
     End Sub
