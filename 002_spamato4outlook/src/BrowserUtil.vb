@@ -108,12 +108,7 @@ Public Class BrowserUtil
                     'send HELO msg
                     Dim outBa As Byte() = helo.getMessageAsBytes()
                     stream.Write(outBa, 0, outBa.Length())
-                    ' VB sizes the array by its upper bound, so it holds ReceiveBufferSize + 1
-                    ' bytes. There is a single Read, so the answer is expected within that first
-                    ' chunk.
-                    Dim inBa(client.ReceiveBufferSize) As Byte
-                    Dim read As Integer = stream.Read(inBa, 0, client.ReceiveBufferSize)
-                    Dim answer As XMLMessage = XMLMessage.parseBytes(inBa, 0, read)
+                    Dim answer As XMLMessage = XMLMessage.readFrom(stream)
                     ' Only a ConfigPortAnswer changes the port. Any other reply keeps the current
                     ' value.
                     If Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.ConfigPortAnswer).Equals(answer.getMessageType()) Then

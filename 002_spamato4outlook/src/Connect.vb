@@ -604,11 +604,7 @@ Partial Public Class Connect
 
                     Dim writebytes As Byte() = XMLMessage.CreateXMLMessageAsBytes(Configuration.MESSAGE_TYPES(msgType), mail)
                     stream.Write(writebytes, 0, writebytes.Length) ' send an additional object
-                    ' In VB, New Byte(n) has n+1 elements. Read fills at most
-                    ' ReceiveBufferSize of them.
-                    Dim readbuf As Byte() = New Byte(client.ReceiveBufferSize) {}
-                    Dim readLen As Integer = stream.Read(readbuf, 0, client.ReceiveBufferSize)
-                    Dim message As XMLMessage = XMLMessage.parseBytes(readbuf, 0, readLen)
+                    Dim message As XMLMessage = XMLMessage.readFrom(stream)
 
                 End If
             Catch ex As Exception
@@ -780,9 +776,7 @@ Partial Public Class Connect
                 Dim msg As New XMLMessage(Configuration.MESSAGE_TYPES(16))
                 Dim writebytes As Byte() = msg.getMessageAsBytes()
                 newStream.Write(writebytes, 0, writebytes.Length)
-                Dim readbuf As Byte() = New Byte(newClient.ReceiveBufferSize) {}
-                Dim readLen As Integer = newStream.Read(readbuf, 0, newClient.ReceiveBufferSize)
-                Dim message As XMLMessage = XMLMessage.parseBytes(readbuf, 0, readLen)
+                Dim message As XMLMessage = XMLMessage.readFrom(newStream)
 
                 ' there needs to be a WCH-Response
                 If (Configuration.MESSAGE_TYPES(11)).Equals(message.getMessageType()) Then
@@ -958,9 +952,7 @@ Partial Public Class Connect
             Dim writebytes As Byte() = msg.getMessageAsBytes()
             stream.Write(writebytes, 0, writebytes.Length)
 
-            Dim readbuffer As Byte() = New Byte(client.ReceiveBufferSize) {}
-            Dim readle As Integer = stream.Read(readbuffer, 0, client.ReceiveBufferSize)
-            Dim response As XMLMessage = XMLMessage.parseBytes(readbuffer, 0, readle)
+            Dim response As XMLMessage = XMLMessage.readFrom(stream)
             ' The reply must carry the same type as the request. Otherwise the current value
             ' is kept.
             If Configuration.MESSAGE_TYPES(18).Equals(response.getMessageType()) Then

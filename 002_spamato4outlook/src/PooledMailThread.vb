@@ -81,12 +81,7 @@ Public Class PooledMailThread
                     mapiMessage.Dispose()
                     mapiMessage = Nothing
 
-                    ' A VB array bound, so this holds ReceiveBufferSize + 1 bytes. The response is
-                    ' parsed from a single Read.
-                    Dim bytes(tcpClient.ReceiveBufferSize) As Byte
-
-                    Dim bytesReadded As Integer = networkStream.Read(bytes, 0, CInt(tcpClient.ReceiveBufferSize))
-                    Dim responseMessage As XMLMessage = XMLMessage.parseBytes(bytes, 0, bytesReadded)
+                    Dim responseMessage As XMLMessage = XMLMessage.readFrom(networkStream)
                     If (Configuration.MESSAGE_TYPES(2).Equals(responseMessage.getMessageType)) Then
                         Dim folder As Outlook.MAPIFolder = CType(outlookMail.Parent, Outlook.MAPIFolder)
                         ' Move only if the message is still unread, still in the folder it was

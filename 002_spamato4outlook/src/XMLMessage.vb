@@ -68,10 +68,24 @@ Public Class XMLMessage
             Dim stream As NetworkStream = client.GetStream()
             Dim writebytes As Byte() = getMessageAsBytes()
             stream.Write(writebytes, 0, writebytes.Length)
-            Dim readbuf As Byte() = New Byte(client.ReceiveBufferSize) {}
-            Dim readLen As Integer = stream.Read(readbuf, 0, client.ReceiveBufferSize)
-            Return parseBytes(readbuf, 0, readLen)
+            Return readFrom(stream)
         End Using
+    End Function
+
+    ''' <summary>Reads one message, in as many pieces as it comes, until its document is whole
+    ''' or the stream ends.</summary>
+    Public Shared Function readFrom(ByVal stream As Stream) As XMLMessage
+        Dim received As New MemoryStream
+        Dim buffer(8191) As Byte
+        Do
+            Dim count As Integer = stream.Read(buffer, 0, buffer.Length)
+            received.Write(buffer, 0, count)
+            Try
+                Return parseBytes(received.GetBuffer(), 0, CInt(received.Length))
+            Catch e As XmlException
+                If count = 0 Then Throw
+            End Try
+        Loop
     End Function
 
     Public Shared Function parseBytes(ByVal bytes As Byte(), ByVal offset As Integer, ByVal length As Integer) As XMLMessage

@@ -56,6 +56,23 @@ Public Class RulesTests
         Dim reply As XMLMessage = XMLMessage.parseBytes(replyBytes, 2, replyBytes.Length - 2)
         Assert.NotEqual(Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.RequestAnswer), reply.getMessageType())
         Assert.Null(reply.getResult())
+
+        ' A reply that comes in two pieces is read whole.
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, Configuration.ServerPort)
+        listener.Start()
+        Dim server As New Threading.Thread(Sub()
+                                               Using client As Net.Sockets.TcpClient = listener.AcceptTcpClient()
+                                                   Dim stream As Stream = client.GetStream()
+                                                   stream.Read(New Byte(65535) {}, 0, 65536)
+                                                   For Each piece As String In {"<message type=""shortstatsanswer""><shortS", "tats>1/0/0</shortStats></message>"}
+                                                       stream.Write(Encoding.UTF8.GetBytes(piece), 0, piece.Length)
+                                                       Threading.Thread.Sleep(200)
+                                                   Next
+                                               End Using
+                                           End Sub)
+        server.Start()
+        Assert.Equal("1/0/0", New XMLMessage(Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.GetStats)).sendToServer().getShortStats())
+        listener.Stop()
     End Sub
 
     <Fact>
