@@ -68,9 +68,9 @@ Public Class MailChecker
                 SyncLock lockObject
                     Try
                         Dim nothingLeft As Boolean = False
-                        ' Dispatches queued mails oldest first until the queue is empty or no
-                        ' worker is free. The rest wait for the next pass.
-                        While Not nothingLeft And alive
+                        ' Once connected to the server, dispatches queued mails oldest first until
+                        ' the queue is empty or no worker is free. The rest wait for the next pass.
+                        While Not nothingLeft And alive And Connect.connectedToLocalServer
                             Dim pmt As PooledMailThread = getAvailableThread()
                             If pmt IsNot Nothing Then
                                 Dim smr As SimpleMailReference = getMail()

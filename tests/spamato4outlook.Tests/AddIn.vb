@@ -25,12 +25,14 @@ Public Class AddIn
         File.WriteAllText(Path.Combine(ConfigFolder, "spamato.properties"), "maxSpamSize=" & maxSpamSizeKB)
     End Sub
 
-    Public Sub Start()
+    ''' <summary>Starts the add-in; what is given meanwhile runs before it is connected to its server.</summary>
+    Public Sub Start(Optional ByVal meanwhile As Action = Nothing)
         Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
         Connect.connectedToLocalServer = False
         Dim custom As Array = New Object() {}
         Plugin.OnConnection(App, Extensibility.ext_ConnectMode.ext_cm_Startup, Nothing, custom)
         Plugin.OnStartupComplete(custom)
+        If meanwhile IsNot Nothing Then meanwhile()
         WaitFor(Function() Connect.connectedToLocalServer)
     End Sub
 

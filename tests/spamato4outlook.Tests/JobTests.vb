@@ -35,7 +35,16 @@ Public Class JobTests
     Public Sub NewMailWithReportedContentIsMovedToTheSpamatoFolder()
         AddIn.Reset()
         Using a As New AddIn
-            a.Start()
+            ' A mail that comes before the server is up (its port answers nothing yet) waits for it.
+            Dim notYet As New TcpListener(IPAddress.Loopback, Configuration.ServerPort)
+            notYet.Start()
+            a.Start(Sub()
+                        Assert.NotNull(a.Plugin.WatchedFolders)
+                        a.Deliver("Early", "Came while the server started")
+                        Thread.Sleep(1000)
+                        notYet.Stop()
+                        Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "spamato.exe"), """" & AddIn.ConfigFolder & """")
+                    End Sub)
             AddIn.ReportElsewhere("Cheap pills", "Buy cheap pills now!")
             ' A rule files a read mail into the spamato folder right behind the spam.
             Dim filed As Outlook.MailItem = Nothing
@@ -46,7 +55,7 @@ Public Class JobTests
                                                             End Sub
             Dim spam As Outlook.MailItem = a.Deliver("Cheap pills", "Buy cheap pills now!")
             Dim good As Outlook.MailItem = a.Deliver("Lunch", "Shall we meet at noon?")
-            AddIn.WaitFor(Function() AddIn.Stats() = "2/1/1")
+            AddIn.WaitFor(Function() AddIn.Stats() = "3/1/1")
             AddIn.WaitFor(Function() spam.Parent.Name = "spamato" And spam.UnRead)
             Assert.False(filed.UnRead)
             Assert.Equal("Inbox", good.Parent.Name)
