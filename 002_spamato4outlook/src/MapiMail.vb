@@ -247,13 +247,13 @@ Public Class MapiMail
     Private Function GetStreamedPropAsString(ByVal tag As Tags) As String
         Dim ret As [Error]
         Dim unknown As IUnknown
-        ' On failure this logs and returns "", never Nothing. Callers then see an empty value.
+        ' On failure this logs and returns Nothing, as for a missing property.
         ret = Mapi33Mail.OpenProperty(tag, IStream.IID, UInteger.Parse("0"), 0, unknown)
 
         If Not ret = MapiWrapper.SUCCESS_ERROR Then
             Connect.logAtSpamato("[MapiMail:GetStreamedPropAsString] " & ret.ToString & " " & tag.ToString)
             If Not unknown Is Nothing Then unknown.Dispose()
-            Return ""
+            Return Nothing
         End If
 
         Dim IStrm As IStream = IStream.FromIUnknown(unknown)
@@ -263,18 +263,21 @@ Public Class MapiMail
         ' The buffer holds 10001 bytes, but each read asks for at most 10000. A 25000-byte
         ' property reads 10000, 10000, 5000 and then 0.
         Dim buf(10000) As Byte
-        Dim res As String = ""
+        Dim res As New IO.MemoryStream
         Do
             ret = IStrm.Read(buf, UInteger.Parse("10000"), theRead)
             If Not ret = MapiWrapper.SUCCESS_ERROR Then Exit Do
             ' Reading stops at zero bytes (end of stream) or -1.
             If theRead = 0 Or theRead = -1 Then Exit Do
-            res &= System.Text.Encoding.UTF8.GetString(buf, 0, theRead)
+            res.Write(buf, 0, theRead)
 
         Loop
 
         IStrm.Dispose()
-        Return res
+        ' The bytes are decoded all at once: a string8 property's in the ANSI code page, any
+        ' other's as UTF-8.
+        If (tag And &HFFFF) = &H1E Then Return System.Text.Encoding.Default.GetString(res.ToArray())
+        Return System.Text.Encoding.UTF8.GetString(res.ToArray())
     End Function
 
     Private Function GetStreamedPropAsBinary(ByVal tagName As String) As Byte()

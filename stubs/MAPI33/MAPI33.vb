@@ -23,6 +23,7 @@ Namespace MAPI33
         Success = 0
         NotFound = &H8004010F
         InvalidParameter = &H80070057
+        NotEnoughMemory = &H8007000E
     End Enum
 
     ''' <summary>Property tags, with the values of the public MAPI specification.</summary>
@@ -90,6 +91,7 @@ Namespace MAPI33
     ''' <summary>Properties held in memory. Dispose drops the wrapper's reference, not the data.</summary>
     Public MustInherit Class MapiProp
         Protected props As IDictionary(Of Tags, MapiTypes.Value)
+        Private Const LARGE As Integer = 32768
 
         Protected Sub New(ByVal props As IDictionary(Of Tags, MapiTypes.Value))
             Me.props = props
@@ -100,6 +102,9 @@ Namespace MAPI33
             Dim result(tags.Length - 1) As MapiTypes.Value
             For i As Integer = 0 To tags.Length - 1
                 If Not props.TryGetValue(tags(i), result(i)) Then Return [Error].NotFound
+                ' As in MAPI, a large string or binary value is to be read with OpenProperty.
+                If TypeOf result(i) Is MapiTypes.MapiString AndAlso CType(result(i), MapiTypes.MapiString).Value.Length >= LARGE Then Return [Error].NotEnoughMemory
+                If TypeOf result(i) Is MapiTypes.MapiBinary AndAlso CType(result(i), MapiTypes.MapiBinary).Value.Length >= LARGE Then Return [Error].NotEnoughMemory
             Next
             values = result
             Return [Error].Success
@@ -139,7 +144,7 @@ Namespace MAPI33
             If TypeOf value Is MapiTypes.MapiBinary Then
                 bytes = CType(value, MapiTypes.MapiBinary).Value
             ElseIf TypeOf value Is MapiTypes.MapiString Then
-                bytes = System.Text.Encoding.UTF8.GetBytes(CType(value, MapiTypes.MapiString).Value)
+                bytes = System.Text.Encoding.Default.GetBytes(CType(value, MapiTypes.MapiString).Value)
             Else
                 Return [Error].NotFound
             End If

@@ -83,6 +83,14 @@ Public Class RulesTests
         Assert.Equal("html", mapiMail.BodyFormat)
         Assert.StartsWith("<p>Hi</p>", mapiMail.HTMLBody)
         Assert.Equal(1, mapiMail.AttachmentCount)
+        ' A large body, read in pieces, keeps a character that falls across two of them.
+        Dim body As String = New String("a"c, 9999) & "é" & New String("b"c, 30000)
+        Assert.Equal(body, New MapiWrapper().GetMapiMail(NewMail("Subject: big" & vbCrLf & vbCrLf & body)).PlainTextBody)
+        ' A mail with a plain body alone.
+        Dim plain As New MapiMail(New MAPI33.IMessage(New Dictionary(Of MAPI33.Tags, MAPI33.MapiTypes.Value) From {{MAPI33.Tags.PR_BODY_A, New MAPI33.MapiTypes.MapiString("Hi")}}, 0), "")
+        Assert.Equal("plain", plain.BodyFormat)
+        Dim bytes As Byte() = XMLMessage.CreateXMLMessageAsBytes("request", plain)
+        Assert.Equal("Hi", XMLMessage.parseBytes(bytes, 0, bytes.Length).getElement("PlainTextBody"))
     End Sub
 
     <Fact>
