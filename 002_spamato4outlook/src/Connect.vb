@@ -683,7 +683,7 @@ Partial Public Class Connect
             Directory.Delete(path)
         End If
 
-        path = path.Substring(0, path.LastIndexOf(IO.Path.DirectorySeparatorChar) - 1)
+        path = path.Substring(0, path.LastIndexOf(IO.Path.DirectorySeparatorChar))
         path &= ".spamato"
         If includeFileName Then
             path &= "\" & "outlook.addon.config"
@@ -931,6 +931,8 @@ Partial Public Class Connect
 
         Catch ex As Exception
             localServerProcess.Kill()   ' so now that didn't work.
+        Finally
+            client.Close()
         End Try
     End Sub
     ''' <summary>

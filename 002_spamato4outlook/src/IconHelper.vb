@@ -56,6 +56,9 @@ Public Class IconHelper
         Catch e As Exception
 
         End Try
+        ' The pictures hold copies of the bitmaps, so the images and their files are released.
+        img.Dispose()
+        imgMask.Dispose()
 
     End Sub
 

@@ -30,8 +30,8 @@ Public Class MapiWrapper
     Public Sub shutDown()
         If Not session Is Nothing Then
             session.Dispose()
-            MAPI.Uninitialize()
         End If
+        MAPI.Uninitialize()
     End Sub
 
     ''' <summary>
