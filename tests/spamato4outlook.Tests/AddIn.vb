@@ -25,6 +25,11 @@ Public Class AddIn
         File.WriteAllText(Path.Combine(ConfigFolder, "spamato.properties"), "maxSpamSize=" & maxSpamSizeKB)
     End Sub
 
+    ''' <summary>A server of the test's own, started as the add-in starts its spamato.exe.</summary>
+    Public Shared Sub StartServer()
+        Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "spamato.exe"), """" & ConfigFolder & """")
+    End Sub
+
     ''' <summary>Starts the add-in; what is given meanwhile runs before it is connected to its server.</summary>
     Public Sub Start(Optional ByVal meanwhile As Action = Nothing)
         Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory

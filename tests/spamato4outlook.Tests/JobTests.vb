@@ -14,7 +14,7 @@ Public Class JobTests
     Public Sub StartShowsTheToolbarAndTalksToTheServer()
         AddIn.Reset(maxSpamSizeKB:=200)
         ' A server still up from before answers at once, before the add-in's own is up.
-        Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "spamato.exe"), """" & AddIn.ConfigFolder & """")
+        AddIn.StartServer()
         AddIn.WaitFor(AddressOf AddIn.ServerIsUp)
         Using a As New AddIn
             a.Start()
@@ -43,7 +43,7 @@ Public Class JobTests
                         a.Deliver("Early", "Came while the server started")
                         Thread.Sleep(1000)
                         notYet.Stop()
-                        Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "spamato.exe"), """" & AddIn.ConfigFolder & """")
+                        AddIn.StartServer()
                     End Sub)
             AddIn.ReportElsewhere("Cheap pills", "Buy cheap pills now!")
             ' A rule files a read mail into the spamato folder right behind the spam.
