@@ -170,14 +170,14 @@ Partial Public Class Connect
                 ' Caption and tooltip indices 0 to 6 map to popup, settings, Spamato,
                 ' check-now, report, revoke and statistics. The IconHelper indices use the
                 ' same numbering.
-                .Caption = Configuration.BUTTON_CAPTIONS(0)
+                .Caption = Configuration.BUTTON_CAPTIONS(Configuration.ButtonIndex.Configure)
                 .Visible = True
-                .TooltipText = Configuration.BUTTON_TOOLTIPS(0)
+                .TooltipText = Configuration.BUTTON_TOOLTIPS(Configuration.ButtonIndex.Configure)
 
                 btnPluginSettings = CType(.Controls.Add(MsoControlType.msoControlButton, , , , True), CommandBarButton)
 
                 With btnPluginSettings
-                    .Caption = Configuration.BUTTON_CAPTIONS(1)
+                    .Caption = Configuration.BUTTON_CAPTIONS(Configuration.ButtonIndex.AddOnSettings)
                     .Style = MsoButtonStyle.msoButtonIconAndCaption
                     .Tag = "Plugin"
                     .BeginGroup = False
@@ -185,32 +185,32 @@ Partial Public Class Connect
                     ' Click handlers tied to the button fields.
                     .OnAction = "!<Spamato.Connect>"
                     .Visible = True
-                    .TooltipText = Configuration.BUTTON_TOOLTIPS(1)
+                    .TooltipText = Configuration.BUTTON_TOOLTIPS(Configuration.ButtonIndex.AddOnSettings)
                 End With
-                IconHelper.LoadPicture(btnPluginSettings, 1)
+                IconHelper.LoadPicture(btnPluginSettings, Configuration.ButtonIndex.AddOnSettings)
 
                 btnSpamato = CType(.Controls.Add(MsoControlType.msoControlButton, , , , True), CommandBarButton)
 
                 With btnSpamato
-                    .Caption = Configuration.BUTTON_CAPTIONS(2)
+                    .Caption = Configuration.BUTTON_CAPTIONS(Configuration.ButtonIndex.SpamatoSettings)
                     .Style = MsoButtonStyle.msoButtonIconAndCaption
                     .Tag = "Spamato"
                     .BeginGroup = False
                     .OnAction = "!<Spamato.Connect>"
                     .Visible = True
-                    .TooltipText = Configuration.BUTTON_TOOLTIPS(2)
+                    .TooltipText = Configuration.BUTTON_TOOLTIPS(Configuration.ButtonIndex.SpamatoSettings)
                 End With
-                IconHelper.LoadPicture(btnSpamato, 2)
+                IconHelper.LoadPicture(btnSpamato, Configuration.ButtonIndex.SpamatoSettings)
                 btnCheckNow = CType(.Controls.Add(MsoControlType.msoControlButton, , , , True), CommandBarButton)
 
                 With btnCheckNow
-                    .Caption = Configuration.BUTTON_CAPTIONS(3)
+                    .Caption = Configuration.BUTTON_CAPTIONS(Configuration.ButtonIndex.CheckNow)
                     .Style = MsoButtonStyle.msoButtonIconAndCaption
                     .Tag = "CheckNow"
                     .BeginGroup = False
                     .OnAction = "!<Spamato.Connect>"
                     .Visible = True
-                    .TooltipText = Configuration.BUTTON_TOOLTIPS(3)
+                    .TooltipText = Configuration.BUTTON_TOOLTIPS(Configuration.ButtonIndex.CheckNow)
                 End With
 
             End With
@@ -223,31 +223,31 @@ Partial Public Class Connect
 
             With btnReport
                 .BeginGroup = True
-                .Caption = Configuration.BUTTON_CAPTIONS(4)
+                .Caption = Configuration.BUTTON_CAPTIONS(Configuration.ButtonIndex.Spam)
                 .Style = MsoButtonStyle.msoButtonIconAndCaption
                 .Tag = "Report"
                 .OnAction = "!<Spamato.Connect>"
                 .Visible = True
-                .TooltipText = Configuration.BUTTON_TOOLTIPS(4)
+                .TooltipText = Configuration.BUTTON_TOOLTIPS(Configuration.ButtonIndex.Spam)
             End With
         End If
         ' The icon is loaded even when the button already existed.
-        IconHelper.LoadPicture(btnReport, 4)
+        IconHelper.LoadPicture(btnReport, Configuration.ButtonIndex.Spam)
 
         ' Setup revoke button
         If btnRevoke Is Nothing Then
             btnRevoke = CType(MyCommandBar.Controls.Add(, , , , True), CommandBarButton)
 
             With btnRevoke
-                .Caption = Configuration.BUTTON_CAPTIONS(5)
+                .Caption = Configuration.BUTTON_CAPTIONS(Configuration.ButtonIndex.NoSpam)
                 .Style = MsoButtonStyle.msoButtonIconAndCaption
                 .Tag = "Revoke"
                 .OnAction = "!<Spamato.Connect>"
                 .Visible = True
-                .TooltipText = Configuration.BUTTON_TOOLTIPS(5)
+                .TooltipText = Configuration.BUTTON_TOOLTIPS(Configuration.ButtonIndex.NoSpam)
             End With
         End If
-        IconHelper.LoadPicture(btnRevoke, 5)
+        IconHelper.LoadPicture(btnRevoke, Configuration.ButtonIndex.NoSpam)
 
         'statistics button
         If btnStatistics Is Nothing Then
@@ -255,15 +255,15 @@ Partial Public Class Connect
 
             With btnStatistics
                 .BeginGroup = True
-                .Caption = Configuration.BUTTON_CAPTIONS(6)
+                .Caption = Configuration.BUTTON_CAPTIONS(Configuration.ButtonIndex.Stats)
                 .Style = MsoButtonStyle.msoButtonIconAndCaption
                 .Tag = "Statistics"
                 .OnAction = "!<Spamato.Connect>"
                 .Visible = True
-                .TooltipText = Configuration.BUTTON_TOOLTIPS(6)
+                .TooltipText = Configuration.BUTTON_TOOLTIPS(Configuration.ButtonIndex.Stats)
             End With
         End If
-        IconHelper.LoadPicture(btnStatistics, 6)
+        IconHelper.LoadPicture(btnStatistics, Configuration.ButtonIndex.Stats)
     End Sub
 
     ''' <summary>Does what it says on the tin.
@@ -294,8 +294,8 @@ Partial Public Class Connect
         ProgPath = """" & ProgrammPath & """"
         ConfigPath = """" & GetPluginPath(False) & """"
         ConfigDir = """plugins"""
-        Name = """s4o_0.99.9"""
-        port = """7999"""
+        Name = """" & Configuration.OUTLOOK_ADDIN_CLIENT_ID & """"
+        port = """" & Configuration.SPAMATO_LOCK_PORT & """"
         ' CommandLine is four quoted arguments: "<plugin dir>" "plugins" "s4o_0.99.9" "7999".
         CommandLine = ConfigPath & " " & ConfigDir & " " & Name & " " & port
         Try
@@ -597,7 +597,7 @@ Partial Public Class Connect
             ' Every exception is swallowed, and the mail move below runs anyway.
             Try
 
-                client.Connect("localhost", 7998)
+                client.Connect(Configuration.ServerAddress, Configuration.ServerPort)
 
                 stream = client.GetStream()
                 If (stream.CanWrite) Then
@@ -767,19 +767,19 @@ Partial Public Class Connect
         Dim i = 0
         ' i counts milliseconds in steps of 1000, so 3600000 allows 3600 attempts. Each
         ' attempt also spends time connecting, so the real duration exceeds an hour.
-        While i < 3600000
+        While i < Configuration.MAX_MS_TO_WAIT_FOR_LOCAL_SERVER
             ' i'm not connected. check if the java server is alive
             Try
                 newClient = New TcpClient
-                newClient.Connect("localhost", 7998)
+                newClient.Connect(Configuration.ServerAddress, Configuration.ServerPort)
                 newStream = newClient.GetStream
-                Dim msg As New XMLMessage(Configuration.MESSAGE_TYPES(16))
+                Dim msg As New XMLMessage(Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.Helo))
                 Dim writebytes As Byte() = msg.getMessageAsBytes()
                 newStream.Write(writebytes, 0, writebytes.Length)
                 Dim message As XMLMessage = XMLMessage.readFrom(newStream)
 
                 ' there needs to be a WCH-Response
-                If (Configuration.MESSAGE_TYPES(11)).Equals(message.getMessageType()) Then
+                If (Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.Done)).Equals(message.getMessageType()) Then
                     ' Once the handshake reply arrives, the loop returns. Start is therefore
                     ' called at most once, which a Thread object requires.
                     connectedToLocalServer = True
@@ -913,13 +913,13 @@ Partial Public Class Connect
         Dim client As New TcpClient
 
         Try
-            client.Connect("localhost", 7998)
+            client.Connect(Configuration.ServerAddress, Configuration.ServerPort)
             Dim stream As NetworkStream = client.GetStream()
 
             If (stream.CanWrite) Then
                 ' One reply is read before the connection closes, so the request is delivered.
                 ' The process is killed if the stream cannot be written or anything throws.
-                Dim msg As New XMLMessage(Configuration.MESSAGE_TYPES(6))
+                Dim msg As New XMLMessage(Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.Shutdown))
                 Dim writebytes As Byte() = msg.getMessageAsBytes
                 stream.Write(writebytes, 0, writebytes.Length)
                 stream.Flush()
@@ -947,17 +947,17 @@ Partial Public Class Connect
         Try
 
             client = New TcpClient
-            client.Connect("localhost", 7998)
+            client.Connect(Configuration.ServerAddress, Configuration.ServerPort)
             stream = client.GetStream()
             ' a size request...
-            Dim msg As New XMLMessage(Configuration.MESSAGE_TYPES(18))
+            Dim msg As New XMLMessage(Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.MaxSpamSize))
             Dim writebytes As Byte() = msg.getMessageAsBytes()
             stream.Write(writebytes, 0, writebytes.Length)
 
             Dim response As XMLMessage = XMLMessage.readFrom(stream)
             ' The reply must carry the same type as the request. Otherwise the current value
             ' is kept.
-            If Configuration.MESSAGE_TYPES(18).Equals(response.getMessageType()) Then
+            If Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.MaxSpamSize).Equals(response.getMessageType()) Then
                 ' The server value is in kilobytes: "200" gives 204800. If parsing fails, the
                 ' error is logged and the old value is kept.
                 maxSpamSize = CType(Int32.Parse(response.getMaxSpamSize()) * 1024, Integer)
@@ -989,10 +989,10 @@ Partial Public Class Connect
         Dim client As TcpClient = Nothing
         Try
             client = New TcpClient
-            client.Connect("localhost", 7998)
+            client.Connect(Configuration.ServerAddress, Configuration.ServerPort)
             stream = client.GetStream
 
-            Dim logMsg As New XMLMessage(Configuration.MESSAGE_TYPES(17))
+            Dim logMsg As New XMLMessage(Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.Log))
             logMsg.setElement("logText", logText)
             Dim writeBytes As Byte() = logMsg.getMessageAsBytes()
             stream.Write(writeBytes, 0, writeBytes.Length)

@@ -13,8 +13,9 @@ Public Class MailChecker
     Private lockObject As Object = New Object()
 
     Public Sub New()
-        ' The pool size is fixed at 50. When no worker is available, mails wait in mailsToCheck.
-        For i As Integer = 1 To 50
+        ' The pool size is fixed at CONCURRENT_CHECKS. When no worker is available, mails wait in
+        ' mailsToCheck.
+        For i As Integer = 1 To Configuration.CONCURRENT_CHECKS
             Dim pmt As New PooledMailThread(Me)
             threadPool.Add(pmt)
         Next

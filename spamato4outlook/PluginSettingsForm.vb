@@ -26,7 +26,7 @@ Public Class PluginSettingsForm
         Me.New()
         connectModule = connectInstance
         initView()
-        Me.Text = Configuration.BUTTON_CAPTIONS(1)
+        Me.Text = Configuration.BUTTON_CAPTIONS(Configuration.ButtonIndex.AddOnSettings)
     End Sub
 
 #End Region
@@ -34,7 +34,7 @@ Public Class PluginSettingsForm
 
     ' Gets everything ready for the user to make choices.
     Private Sub initView()
-        Me.VersionLabel.Text &= "0.99.9"
+        Me.VersionLabel.Text &= Configuration.Version
         ' Fill the folderlistbox
         Dim folders() As MAPIFolder = connectModule.WatchedFolders
         Dim folder As MAPIFolder
@@ -100,7 +100,7 @@ Public Class PluginSettingsForm
         ' strings.
         If Folder Is Nothing Then
             ' Abgebrochen
-        ElseIf Folder.DefaultItemType <> 0 Then
+        ElseIf Folder.DefaultItemType <> OlItemType.olMailItem Then
             MsgBox("The selected Folder is not a Mail-Folder" & vbNewLine & _
                 "and can therefore not be watched by spamato.")
         ElseIf FolderListBox.Items.Contains(Folder.FolderPath) Then

@@ -62,14 +62,14 @@ Public Class PooledMailThread
         If alive Then
             Dim tcpClient As New TcpClient
             Try
-                tcpClient.Connect("localhost", 7998)
+                tcpClient.Connect(Configuration.ServerAddress, Configuration.ServerPort)
                 networkStream = tcpClient.GetStream()
                 If (networkStream.CanWrite And networkStream.CanRead) Then
                     Dim messageType As String
                     If (mail.isFirstCheck()) Then
-                        messageType = Configuration.MESSAGE_TYPES(0)
+                        messageType = Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.Request)
                     Else
-                        messageType = Configuration.MESSAGE_TYPES(1)
+                        messageType = Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.Rerequest)
                     End If
                     Dim outlookMail As Outlook.MailItem = SimpleMailReference.getOriginalMail(mail)
 
@@ -82,7 +82,7 @@ Public Class PooledMailThread
                     mapiMessage = Nothing
 
                     Dim responseMessage As XMLMessage = XMLMessage.readFrom(networkStream)
-                    If (Configuration.MESSAGE_TYPES(2).Equals(responseMessage.getMessageType)) Then
+                    If (Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.RequestAnswer).Equals(responseMessage.getMessageType)) Then
                         Dim folder As Outlook.MAPIFolder = CType(outlookMail.Parent, Outlook.MAPIFolder)
                         ' Move only if the message is still unread, still in the folder it was
                         ' queued from, and the service answered "spam".
