@@ -32,24 +32,20 @@ Public Class MapiMail
     End Sub
 
     Public Function GetOrigMail() As Outlook.MailItem
-        Dim oMailItem As Outlook.MailItem
         ' Must run before Dispose, which clears OrigMailID.
-        oMailItem = Connect.mapiNameSpace.GetItemFromID(OrigMailID)
-        Return oMailItem
+        Return Connect.mapiNameSpace.GetItemFromID(OrigMailID)
     End Function
 
 
     Public ReadOnly Property ReceivedTime() As DateTime
         Get
-            Dim ret As DateTime = GetDate("PR_CREATION_TIME")
-            Return ret
+            Return GetDate("PR_CREATION_TIME")
         End Get
     End Property
 
     Public ReadOnly Property SentOn() As DateTime
         Get
-            Dim ret As DateTime = GetDate("PR_CLIENT_SUBMIT_TIME")
-            Return ret
+            Return GetDate("PR_CLIENT_SUBMIT_TIME")
         End Get
     End Property
 
@@ -61,8 +57,7 @@ Public Class MapiMail
         Try
             Dim result As MapiTypes.Value() = GetProps(tagName)
             If Not result Is Nothing Then
-                Dim dtime As DateTime = CType(result(0), MapiTypes.MapiSysTime).Value
-                Return dtime
+                Return CType(result(0), MapiTypes.MapiSysTime).Value
             End If
         Catch e As Exception
 
@@ -73,8 +68,7 @@ Public Class MapiMail
 
     Public ReadOnly Property HeaderLines() As String
         Get
-            Dim ret As String = GetString("PR_TRANSPORT_MESSAGE_HEADERS")
-            Return ret
+            Return GetString("PR_TRANSPORT_MESSAGE_HEADERS")
         End Get
     End Property
 
@@ -89,8 +83,7 @@ Public Class MapiMail
                     Return ExtractEmailAddress(line)
                 End If
             Next
-            Dim ret As String = GetString("PR_SENDER_EMAIL_ADDRESS")
-            Return ret
+            Return GetString("PR_SENDER_EMAIL_ADDRESS")
         End Get
     End Property
 
@@ -110,14 +103,12 @@ Public Class MapiMail
 
     Public ReadOnly Property Receiver() As String
         Get
-            Dim ret As String = GetString("PR_DISPLAY_TO")
-            Return ret
+            Return GetString("PR_DISPLAY_TO")
         End Get
     End Property
     Public ReadOnly Property CarbonCopy() As String
         Get
-            Dim ret As String = GetString("PR_DISPLAY_CC")
-            Return ret
+            Return GetString("PR_DISPLAY_CC")
         End Get
     End Property
 
@@ -143,21 +134,18 @@ Public Class MapiMail
             Dim binBody() As Byte = GetBinary("PR_HTML")
             If binBody Is Nothing Then Return Nothing
             ' The stored bytes are decoded as UTF-8.
-            Dim ret As String = System.Text.Encoding.UTF8.GetString(binBody)
-            Return ret
+            Return System.Text.Encoding.UTF8.GetString(binBody)
         End Get
     End Property
     Public ReadOnly Property PlainTextBody() As String
         Get
-            Dim ret As String = GetString("PR_BODY_A")
-            Return ret
+            Return GetString("PR_BODY_A")
         End Get
     End Property
 
     Public ReadOnly Property Subject() As String
         Get
-            Dim ret As String = GetString("PR_SUBJECT")
-            Return ret
+            Return GetString("PR_SUBJECT")
         End Get
     End Property
 
@@ -191,11 +179,9 @@ Public Class MapiMail
         Try
             Dim result As MapiTypes.Value() = GetProps(tag)
             If result Is Nothing Then Return Nothing
-            Dim ret As String = CStr(CType(result(0), MapiTypes.MapiString).Value)
-            Return ret
+            Return CType(result(0), MapiTypes.MapiString).Value
         Catch e As Exception
-            Dim ret As String = GetStreamedPropAsString(tag)
-            Return ret
+            Return GetStreamedPropAsString(tag)
         End Try
     End Function
 
@@ -206,11 +192,9 @@ Public Class MapiMail
         Try
             Dim result As MapiTypes.Value() = GetProps(tagName)
             If result Is Nothing Then Return Nothing
-            Dim ret As Byte() = CType(CType(result(0), MapiTypes.MapiBinary).Value, Byte())
-            Return ret
+            Return CType(result(0), MapiTypes.MapiBinary).Value
         Catch e As Exception
-            Dim ret As Byte() = GetStreamedPropAsBinary(tagName)
-            Return ret
+            Return GetStreamedPropAsBinary(tagName)
         End Try
     End Function
 
@@ -248,7 +232,7 @@ Public Class MapiMail
         Dim ret As [Error]
         Dim unknown As IUnknown
         ' On failure this logs and returns Nothing, as for a missing property.
-        ret = Mapi33Mail.OpenProperty(tag, IStream.IID, UInteger.Parse("0"), 0, unknown)
+        ret = Mapi33Mail.OpenProperty(tag, IStream.IID, 0, 0, unknown)
 
         If Not ret = MapiWrapper.SUCCESS_ERROR Then
             Connect.logAtSpamato("[MapiMail:GetStreamedPropAsString] " & ret.ToString & " " & tag.ToString)
@@ -265,7 +249,7 @@ Public Class MapiMail
         Dim buf(10000) As Byte
         Dim res As New IO.MemoryStream
         Do
-            ret = IStrm.Read(buf, UInteger.Parse("10000"), theRead)
+            ret = IStrm.Read(buf, 10000, theRead)
             If Not ret = MapiWrapper.SUCCESS_ERROR Then Exit Do
             ' Reading stops at zero bytes (end of stream) or -1.
             If theRead = 0 Or theRead = -1 Then Exit Do
@@ -288,11 +272,10 @@ Public Class MapiMail
     Private Function GetStreamedPropAsBinary(ByVal tag As Tags) As Byte()
         Dim stringProp As String = GetStreamedPropAsString(tag)
         If stringProp Is Nothing Then
-            Connect.logAtSpamato("[MapiMail:GetStreamedPropAsBinar] UNKNOWN " & tag.ToString)
+            Connect.logAtSpamato("[MapiMail:GetStreamedPropAsBinary] UNKNOWN " & tag.ToString)
             Return Nothing
         End If
-        Dim bytes() As Byte = System.Text.Encoding.UTF8.GetBytes(stringProp)
-        Return bytes
+        Return System.Text.Encoding.UTF8.GetBytes(stringProp)
     End Function
 
 End Class

@@ -9,10 +9,7 @@ Public Class MapiWrapper
 
 
     Private session As IMAPISession
-    ''' <summary>
-    ''' Resolved by name, so comparisons use the library's own Success value.
-    ''' </summary>
-    Public Shared ReadOnly SUCCESS_ERROR As [Error] = CType([Enum].Parse(GetType([Error]), "Success"), [Error])
+    Public Shared ReadOnly SUCCESS_ERROR As [Error] = [Error].Success
 
     Public Sub New()
 
@@ -39,8 +36,7 @@ Public Class MapiWrapper
     ''' </summary>
     Public Function GetMapiMail(ByRef outlookMail As Outlook.MailItem) As MapiMail
         Dim mailMapiMail As IMessage = Mapi33Util.MapiUtil.getMessage(outlookMail, session)
-        Dim myMail = New MapiMail(mailMapiMail, outlookMail.EntryID)
-        Return myMail
+        Return New MapiMail(mailMapiMail, outlookMail.EntryID)
     End Function
 
     ''' <summary>
@@ -50,7 +46,7 @@ Public Class MapiWrapper
     Public Function GetMainEMailAddress() As String
 
         Try
-            Dim expectedType As MAPI.TYPE = CType([Enum].Parse(GetType(MAPI.TYPE), "IndividualRecipient"), MAPI.TYPE)
+            Dim expectedType As MAPI.TYPE = MAPI.TYPE.IndividualRecipient
             Dim eIDcurrentIdentity As ENTRYID
             Dim ret As [Error]
 
@@ -89,10 +85,10 @@ Public Class MapiWrapper
 
             If Not ret.Equals(SUCCESS_ERROR) Then Return Nothing
 
-            Dim emailType As String = CType(CType(propvals(0), MapiTypes.MapiString).Value, String)
-            Dim result1 As String = CType(CType(propvals(1), MapiTypes.MapiString).Value, String)
+            Dim emailType As String = CType(propvals(0), MapiTypes.MapiString).Value
+            Dim emailAddress As String = CType(propvals(1), MapiTypes.MapiString).Value
 
-            Return result1.ToLower
+            Return emailAddress.ToLower
 
         Catch e As Exception
         End Try
@@ -104,10 +100,7 @@ Public Class MapiWrapper
     ''' exactly, or it throws.
     ''' </summary>
     Shared Function GetMapi33Tag(ByRef TagName As String) As Tags
-        Dim ret As Tags
-
-        ret = CType([Enum].Parse(GetType(Tags), TagName), Tags)
-        Return ret
+        Return CType([Enum].Parse(GetType(Tags), TagName), Tags)
     End Function
 
 End Class
