@@ -274,7 +274,6 @@ Partial Public Class Connect
 
         Dim CommandLine As String
         Dim ProgrammPath As String
-        Dim ProgPath As String
         Dim ConfigPath As String
         Dim ConfigDir As String
         Dim Name As String
@@ -282,16 +281,15 @@ Partial Public Class Connect
 
         ' Any process named "spamato" is killed first, so only the one started here is
         ' running.
-        Dim localServerProcessled = System.Diagnostics.Process.GetProcessesByName("spamato")
+        Dim oldProcesses = System.Diagnostics.Process.GetProcessesByName("spamato")
 
-        If (localServerProcessled.Length > 0) Then
-            For Each oldProcess In localServerProcessled
+        If (oldProcesses.Length > 0) Then
+            For Each oldProcess In oldProcesses
                 oldProcess.Kill()
             Next
         End If
 
         ProgrammPath = GetProgrammPath()
-        ProgPath = """" & ProgrammPath & """"
         ConfigPath = """" & GetPluginPath(False) & """"
         ConfigDir = """plugins"""
         Name = """" & Configuration.OUTLOOK_ADDIN_CLIENT_ID & """"
@@ -535,7 +533,7 @@ Partial Public Class Connect
         If folderList Is Nothing Then
             Return Nothing
         End If
-        Return folderList.Split(CType(",", Char))
+        Return folderList.Split(","c)
     End Function
 
     Private Function GetDefaultWatchFolder() As Outlook.MAPIFolder
@@ -604,7 +602,7 @@ Partial Public Class Connect
 
                     Dim writebytes As Byte() = XMLMessage.CreateXMLMessageAsBytes(Configuration.MESSAGE_TYPES(msgType), mail)
                     stream.Write(writebytes, 0, writebytes.Length) ' send an additional object
-                    Dim message As XMLMessage = XMLMessage.readFrom(stream)
+                    XMLMessage.readFrom(stream)
 
                 End If
             Catch ex As Exception
@@ -924,7 +922,7 @@ Partial Public Class Connect
                 stream.Write(writebytes, 0, writebytes.Length)
                 stream.Flush()
                 Dim readbuf As Byte() = New Byte(client.ReceiveBufferSize) {}
-                Dim readLen As Integer = stream.Read(readbuf, 0, client.ReceiveBufferSize)
+                stream.Read(readbuf, 0, client.ReceiveBufferSize)
             Else
                 localServerProcess.Kill()
             End If
@@ -960,7 +958,7 @@ Partial Public Class Connect
             If Configuration.MESSAGE_TYPES(Configuration.MESSAGE_TYPE.MaxSpamSize).Equals(response.getMessageType()) Then
                 ' The server value is in kilobytes: "200" gives 204800. If parsing fails, the
                 ' error is logged and the old value is kept.
-                maxSpamSize = CType(Int32.Parse(response.getMaxSpamSize()) * 1024, Integer)
+                maxSpamSize = Int32.Parse(response.getMaxSpamSize()) * 1024
             Else
                 logAtSpamato("Something went wrong requesting max spam size!")
             End If

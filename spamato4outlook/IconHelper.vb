@@ -48,8 +48,6 @@ Public Class IconHelper
         Dim img As Image = Image.FromFile(bitmap)
         Dim imgMask As Image = Image.FromFile(mask)
 
-        Dim ax As New MyAxHost()
-
         Try
             button.Picture = MyAxHost.IPictureDisp(img)
             button.Mask = MyAxHost.IPictureDisp(imgMask)

@@ -132,19 +132,19 @@ Public Class PluginSettingsForm
         Dim i As Integer
         Dim Folder As MAPIFolder
         For Each i In selectedIndices
-            Dim entryToBeDeleted As Boolean = False
+            Dim keepFolder As Boolean = False
             Folder = folderList.Item(i)
             If Folder.EntryID.Equals(Connect.mapiNameSpace.GetDefaultFolder( _
                 OlDefaultFolders.olFolderInbox).EntryID) Then
                 Dim res As MsgBoxResult = MsgBox(Folder.FolderPath & " is the default Folder for incoming mail." & vbNewLine & _
                         "Do you really want to remove it from your List?", MsgBoxStyle.YesNo)
-                ' Answering No keeps the inbox. The flag set here means "skip this removal".
+                ' Answering No keeps the inbox.
                 If res = MsgBoxResult.No Then
-                    entryToBeDeleted = True
+                    keepFolder = True
                 End If
             End If
 
-            If Not entryToBeDeleted Then
+            If Not keepFolder Then
                 RemoveFolder(i)
             End If
         Next
