@@ -13,15 +13,13 @@ namespace Mapi33Util
             // Marshal.GetIUnknownForObject adds a COM reference to the returned pointer, and the
             // mail item must expose MAPIOBJECT.
             IntPtr ptr = Marshal.GetIUnknownForObject(mail.MAPIOBJECT);
-            MAPI33.IMessage msg = (MAPI33.IMessage)ptr;
-            return msg;
+            return (MAPI33.IMessage)ptr;
         }
 
         public static MAPI33.IMAPISession getSession(Microsoft.Office.Interop.Outlook.NameSpace outlookSession)
         {
             IntPtr ptr = Marshal.GetIUnknownForObject(outlookSession.MAPIOBJECT);
-            MAPI33.IMAPISession session = (MAPI33.IMAPISession)ptr;
-            return session;
+            return (MAPI33.IMAPISession)ptr;
         }
 
         public static MAPI33.Tags getTagForNr(int nr)
